@@ -122,7 +122,7 @@ Public Class AmplReader
     Public Function GetObjName(ByVal objNum As Integer, ByRef name As String) As Integer
         ' Only this method and GetObjNumVarbs check the objective number before calling amplMdl;
         ' the other getters return whatever code amplMdl produces.
-        If objNum > amplMdl.stats.n_obj Or objNum < 0 Then
+        If objNum >= amplMdl.stats.n_obj Or objNum < 0 Then
             ' Cleared so a rejected call never leaves the caller's earlier value in name.
             name = ""
             GetObjName = errValue.e_InvalidObjNum
@@ -134,7 +134,7 @@ Public Class AmplReader
     End Function
 
     Public Function GetObjNumVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum > amplMdl.stats.n_obj Or objNum < 0 Then
+        If objNum >= amplMdl.stats.n_obj Or objNum < 0 Then
             ' Zeroed for the same reason name is cleared in GetObjName.
             num = 0
             GetObjNumVarbs = errValue.e_InvalidObjNum

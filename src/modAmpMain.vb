@@ -165,6 +165,28 @@ Friend Class modAmpMain
         Dim genfiles(0) As Integer : genfiles(0) = genum
         FileClose(genfiles)
     End Sub
+    Public Function OpenModel() As Integer
+        Dim Cmd As String, pid As Integer
+        ModelPath = getFilePath(0)
+        If (ModelPath = "") Then OpenModel = AmplReader.errValue.e_AmplLaunch : Exit Function
+        ' No data file chosen runs the model without one.
+        DataPath = getFilePath(1)
+        CreateGenmodel()
+        Cmd = """" & AMPLPath & """ """ & ModelPath & """ "
+        If (DataPath <> "") Then Cmd = Cmd & """" & DataPath & """ "
+        Cmd = Cmd & """" & MyPath & "\genmodel"""
+        Try
+            pid = Shell(Cmd, AppWinStyle.Hide)
+        Catch
+            OpenModel = AmplReader.errValue.e_AmplLaunch : Exit Function
+        End Try
+        Do While IsRunning(pid)
+            System.Threading.Thread.Sleep(50)
+        Loop
+        If (GetModel() = -1) Then OpenModel = AmplReader.errValue.e_Internal : Exit Function
+        ModelLoaded = True
+        OpenModel = AmplReader.errValue.e_Success
+    End Function
     Public Sub CreateTightMod()
         Dim Cmd As String
         Dim tigmod As Long
@@ -503,28 +525,28 @@ Friend Class modAmpMain
     Public Function ObjNumVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
         ' Return codes for the accessors: 0 means success and 2 means the objective index is out
         ' of range. Constraint accessors use 3 and variable accessors use 4.
-        If objNum > stats.n_obj Or objNum < 0 Then num = 0 : ObjNumVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then num = 0 : ObjNumVarbs = 2 : Exit Function
         num = Obj(objNum).NumVars
         ObjNumVarbs = 0
     End Function
     Public Function ObjNumBinVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then ObjNumBinVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumBinVarbs = 2 : Exit Function
         num = Obj(objNum).NumBinVars
         ObjNumBinVarbs = 0
     End Function
     Public Function ObjNumRealVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then ObjNumRealVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumRealVarbs = 2 : Exit Function
         num = Obj(objNum).NumRealVars
         ObjNumRealVarbs = 0
     End Function
     Public Function ObjNumIntVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then ObjNumIntVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumIntVarbs = 2 : Exit Function
         num = Obj(objNum).NumIntVars
         ObjNumIntVarbs = 0
     End Function
     Public Function ObjVarbs(ByRef Varb() As Integer, ByVal objNum As Integer) As Integer
         Dim i As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then ObjVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjVarbs = 2 : Exit Function
         ' The array gets NumVars+1 slots, and the last slot is left at 0. The same holds in
         ' ConVarbs and VarbConst.
         ReDim Varb(Obj(objNum).NumVars)
@@ -534,7 +556,7 @@ Friend Class modAmpMain
         ObjVarbs = 0
     End Function
     Public Function ObjShape(ByVal objNum As Integer, ByRef shape As AmplReader.constValue) As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then 'out of range
+        If objNum >= stats.n_obj Or objNum < 0 Then 'out of range
             ' When the index is out of range, shape, type and constraint-bound outputs are set to
             ' 50 rather than left unchanged.
             shape = CType(50, AmplReader.constValue)
@@ -547,43 +569,43 @@ Friend Class modAmpMain
         ObjShape = 0
     End Function
     Public Function ObjSense(ByVal objNum As Integer, ByRef sense As Integer) As Integer
-        If objNum > stats.n_obj Or objNum < 0 Then ObjSense = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjSense = 2 : Exit Function
         sense = Obj(objNum).BoundType
         ObjSense = 0
     End Function
     Public Function ObjConst(ByVal objNum As Integer, ByRef x As Double) As Integer 'return constant for obj.
-        If objNum > stats.n_obj Or objNum < 0 Then x = 0 : ObjConst = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then x = 0 : ObjConst = 2 : Exit Function
         x = GetObjConstVal(objNum)
         ObjConst = 0
     End Function
     Public Function ConName(ByVal conNum As Integer, ByRef name As String) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then name = "" : ConName = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then name = "" : ConName = 3 : Exit Function
         name = Con(conNum).name
         ConName = 0
     End Function
     Public Function ConNumVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then num = 0 : ConNumVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumVarbs = 3 : Exit Function
         num = Con(conNum).NumVars
         ConNumVarbs = 0
     End Function
     Public Function ConNumBinVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then num = 0 : ConNumBinVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumBinVarbs = 3 : Exit Function
         num = Con(conNum).NumBinVars
         ConNumBinVarbs = 0
     End Function
     Public Function ConNumRealVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then num = 0 : ConNumRealVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumRealVarbs = 3 : Exit Function
         num = Con(conNum).NumRealVars
         ConNumRealVarbs = 0
     End Function
     Public Function ConNumIntVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then num = 0 : ConNumIntVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumIntVarbs = 3 : Exit Function
         num = Con(conNum).NumIntVars
         ConNumIntVarbs = 0
     End Function
     Public Function ConVarbs(ByRef Varb() As Integer, ByVal conNum As Integer) As Integer
         Dim i As Integer
-        If conNum > stats.n_con Or conNum < 0 Then ConVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then ConVarbs = 3 : Exit Function
         ReDim Varb(Con(conNum).NumVars)
         For i = 0 To Con(conNum).NumVars - 1
             Varb(i) = Con(conNum).varNum(i)
@@ -591,58 +613,67 @@ Friend Class modAmpMain
         ConVarbs = 0
     End Function
     Public Function ConShape(ByVal conNum As Integer, ByRef shape As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then shape = 50 : ConShape = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then shape = 50 : ConShape = 3 : Exit Function
         shape = Con(conNum).AlgShape
         ConShape = 0
     End Function
     Public Function ConType(ByVal conNum As Integer, ByRef type As Integer) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then type = 50 : ConType = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then type = 50 : ConType = 3 : Exit Function
         type = Con(conNum).BoundType
         ConType = 0
     End Function
     Public Function ConLBound(ByVal conNum As Integer, ByRef bound As Double) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then bound = 50 : ConLBound = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then bound = 50 : ConLBound = 3 : Exit Function
         bound = Con(conNum).L_Bound
         ConLBound = 0
     End Function
     Public Function ConUBound(ByVal conNum As Integer, ByRef bound As Double) As Integer
-        If conNum > stats.n_con Or conNum < 0 Then bound = 50 : ConUBound = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then bound = 50 : ConUBound = 3 : Exit Function
         bound = Con(conNum).U_Bound
         ConUBound = 0
     End Function
     Public Function VarbName(ByVal varNum As Integer, ByRef name As String) As Integer
-        If varNum > stats.n_var Or varNum < 0 Then name = "" : VarbName = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then name = "" : VarbName = 4 : Exit Function
         name = Varb(varNum).name
         VarbName = 0
     End Function
     Public Function VarbType(ByVal varNum As Integer, ByRef type As Integer) As Integer
-        If varNum > stats.n_var Or varNum < 0 Then type = 50 : VarbType = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then type = 50 : VarbType = 4 : Exit Function
         type = Varb(varNum).Type
         VarbType = 0
     End Function
     Public Function VarbLBound(ByVal varNum As Integer, ByRef bound As Double) As Integer
-        If varNum > stats.n_var Or varNum < 0 Then bound = 0 : VarbLBound = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbLBound = 4 : Exit Function
         bound = Varb(varNum).Bound.lwr
         VarbLBound = 0
     End Function
     Public Function VarbUBound(ByVal varNum As Integer, ByRef bound As Double) As Integer
-        If varNum > stats.n_var Or varNum < 0 Then bound = 0 : VarbUBound = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbUBound = 4 : Exit Function
         bound = Varb(varNum).Bound.upr
         VarbUBound = 0
     End Function
     Public Function VarbNumOfConst(ByVal varNum As Integer, ByRef num As Integer) As Integer
-        If varNum > stats.n_var Or varNum < 0 Then num = 0 : VarbNumOfConst = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then num = 0 : VarbNumOfConst = 4 : Exit Function
         num = Varb(varNum).NumConstraints
         VarbNumOfConst = 0
     End Function
     Public Function VarbConst(ByRef Cons() As Integer, ByVal varNum As Integer) As Integer
         Dim i As Integer
-        If varNum > stats.n_var Or varNum < 0 Then VarbConst = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then VarbConst = 4 : Exit Function
         ReDim Cons(Varb(varNum).NumConstraints)
         For i = 0 To Varb(varNum).NumConstraints - 1
             Cons(i) = Varb(varNum).conNum(i)
         Next i
         VarbConst = 0
+    End Function
+    Public Function GetStarted() As Integer
+        ' Init has read AMPLPath from the settings file; the dialog asks only when it names no file.
+        If (AMPLPath = "") OrElse (Dir(AMPLPath) = "") Then
+            AMPLPath = getFilePath(2)
+            If (AMPLPath = "") Then GetStarted = AmplReader.errValue.e_AmplLaunch : Exit Function
+            CreateSettingsFile()
+        End If
+        GetStarted = AmplReader.errValue.e_Success
     End Function
     Public Function getFilePath(ByVal type As Short) As String     'type: 0: model file; 1: data file; 2: AMPL.exe
         Dim opendialog As New OpenFileDialog
