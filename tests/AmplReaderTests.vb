@@ -145,22 +145,23 @@ Public Class AmplReaderTests
         Assert.Equal(Of Integer)(errValue.e_InvalidVarbNum, Reader.GetVarbName(4, name))
     End Sub
 
-    ' The first with more nonlinear variables in the constraints, the second in the objective:
-    ' a stands in both, c and b in the other block, d is linear and real within [0,1].
+    ' The first with more nonlinear variables in the objective, the second in the constraints:
+    ' a stands in both; e alone in the smaller block comes before c and b; d is linear and
+    ' real within [0,1].
     <Theory>
-    <InlineData("a^2 + d", "a*b + c^2 + d")>
-    <InlineData("a*b + c^2 + d", "a^2 + d")>
+    <InlineData("a^2 + b*c + d", "a*e + d")>
+    <InlineData("a*e + d", "a^2 + b*c + d")>
     Public Sub VariableTypes_WhicheverNonlinearBlockComesFirst(ByVal objective As String, ByVal constraint As String)
-        File.WriteAllText("m.mod", "var a; var b integer; var c; var d >= 0 <= 1;" & vbLf &
+        File.WriteAllText("m.mod", "var a; var b integer; var c; var d >= 0 <= 1; var e;" & vbLf &
                           "minimize o: " & objective & ";" & vbLf & "s.t. k: " & constraint & " <= 4;" & vbLf)
         Assert.Equal(Of Integer)(errValue.e_Success, Load(Path.Combine(Folder, "m.mod")))
-        Dim names(3) As String, types(3) As Integer
-        For i As Integer = 0 To 3
+        Dim names(4) As String, types(4) As Integer
+        For i As Integer = 0 To 4
             Reader.GetVarbName(i, names(i))
             Reader.GetVarbType(i, types(i))
         Next i
-        Assert.Equal({"a", "c", "b", "d"}, names)
-        Assert.Equal({6, 6, 7, 6}, types)
+        Assert.Equal({"a", "e", "c", "b", "d"}, names)
+        Assert.Equal({6, 6, 6, 7, 6}, types)
     End Sub
 
 End Class
