@@ -188,15 +188,14 @@ static void writeStub(const char *stub)
         *(f->sense ? &st.nzo : &st.nzc) += count;
         /* constraints, then objectives; the nonlinear first in each */
         f->rank = (f->sense ? 2 : 0) + !f->nl;
+        st.maxrownamelen = longer(st.maxrownamelen, f->name);
         if (f->sense) {
             st.n_obj++;
             st.nlo += f->nl;
-            st.maxrownamelen = longer(st.maxrownamelen, f->name);
         } else {
             st.n_con++;
             st.nlc += f->nl;
             st.nranges += f->rel == 'R';
-            st.maxrownamelen = longer(st.maxrownamelen, f->name);
         }
     }
     for (i = 0; i < nVar; i++) {
