@@ -159,7 +159,7 @@ static void writeStub(const char *stub)
 {
     Stats st = { 0 };
     char mark[MAXN];
-    int i, j, r, cOnly = 0, oOnly = 0, cFirst, count;
+    int i, j, r, cOnly = 0, oOnly = 0, cFirst;
     FILE *nl, *row = NULL, *col = NULL;
 
     for (i = 0; i < nVar; i++) {
@@ -181,11 +181,7 @@ static void writeStub(const char *stub)
                 else
                     vars[j].nlc = 1;
             }
-        memset(mark, 0, nVar);
-        markVars(f->e, mark);
-        for (count = j = 0; j < nVar; j++)
-            count += mark[j];
-        *(f->sense ? &st.nzo : &st.nzc) += count;
+        *(f->sense ? &st.nzo : &st.nzc) += varsOf(f->e, nVar, NULL);
         /* constraints, then objectives; the nonlinear first in each */
         f->rank = (f->sense ? 2 : 0) + !f->nl;
         st.maxrownamelen = longer(st.maxrownamelen, f->name);

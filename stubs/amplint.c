@@ -51,22 +51,6 @@ static Node *function(Model *m, short type, int i)
     return i >= 0 && i < m->st.n_con ? m->con[i] : NULL;
 }
 
-/* How many distinct variables e holds; their numbers go to list, ascending */
-static int varsOf(Model *m, const Node *e, int *list)
-{
-    char *mark = calloc(m->st.n_var + 1, 1);
-    int j, n = 0;
-    markVars(e, mark);
-    for (j = 0; j < m->st.n_var; j++)
-        if (mark[j]) {
-            if (list)
-                list[n] = j;
-            n++;
-        }
-    free(mark);
-    return n;
-}
-
 /* A polynomial's degree, or 3 for anything above 2 or not a polynomial */
 static int degree(const Node *e)
 {
@@ -198,22 +182,22 @@ int GetVarBounds(double **lower, double **upper, int64_t asl)
 
 int SizeofCgrad(int i, int64_t asl)
 {
-    return varsOf(MODEL, function(MODEL, 1, i), NULL);
+    return varsOf(function(MODEL, 1, i), MODEL->st.n_var, NULL);
 }
 
 int SizeofOgrad(int i, int64_t asl)
 {
-    return varsOf(MODEL, function(MODEL, 0, i), NULL);
+    return varsOf(function(MODEL, 0, i), MODEL->st.n_var, NULL);
 }
 
 int GetCgrad(int **list, int i, int64_t asl)
 {
-    return varsOf(MODEL, function(MODEL, 1, i), *list);
+    return varsOf(function(MODEL, 1, i), MODEL->st.n_var, *list);
 }
 
 int GetOgrad(int **list, int i, int64_t asl)
 {
-    return varsOf(MODEL, function(MODEL, 0, i), *list);
+    return varsOf(function(MODEL, 0, i), MODEL->st.n_var, *list);
 }
 
 /* type 0 an objective, 1 a constraint */

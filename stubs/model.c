@@ -199,6 +199,22 @@ void markVars(const Node *e, char *mark)
     markVars(e->b, mark);
 }
 
+/* How many distinct variables e holds; their numbers go to list, ascending, when it is given */
+int varsOf(const Node *e, int nVar, int *list)
+{
+    char *mark = calloc(nVar + 1, 1);
+    int j, n = 0;
+    markVars(e, mark);
+    for (j = 0; j < nVar; j++)
+        if (mark[j]) {
+            if (list)
+                list[n] = j;
+            n++;
+        }
+    free(mark);
+    return n;
+}
+
 double eval(const Node *e, const double *x)
 {
     static double (*const f[5])(double) = { exp, log, sqrt, sin, cos };

@@ -36,6 +36,7 @@ Node *node(int op, Node *a, Node *b);
 Node *expression(void);
 int hasVar(const Node *e);
 void markVars(const Node *e, char *mark);
+int varsOf(const Node *e, int nVar, int *list);
 double eval(const Node *e, const double *x);
 double deriv(const Node *e, int j, const double *x);
 void freeNode(Node *e);
