@@ -430,9 +430,9 @@ Friend Class modAmpMain
         ' increases. This loop needs Varb().Type, so GetVarType must already have run.
         For i = 0 To stats.n_con - 1
             num = myGetCgrad(i, vn)
-            ' A constraint with no entries stops the scan. Constraints after it keep the zero
-            ' counts set above and get no varNum array.
-            If num <= 0 Then Exit For 'neccessary to avoid errors when using getobjnames
+            ' A constraint with no entries is skipped: it keeps the zero counts set above and gets
+            ' no varNum array.
+            If num <= 0 Then Continue For 'neccessary to avoid errors when using getobjnames
             ReDim Con(i).varNum(num - 1)
             For j = 0 To num - 1
                 vnum = vn(j)
@@ -457,7 +457,7 @@ Friend Class modAmpMain
         ' conNum cover constraints only.
         For i = 0 To stats.n_obj - 1
             num = myGetOgrad(i, vn1)
-            If (num <= 0) Then Exit For
+            If (num <= 0) Then Continue For
             ReDim Obj(i).varNum(num - 1)
             For j = 0 To num - 1
                 vnum = vn1(j)
@@ -692,6 +692,7 @@ Friend Class modAmpMain
         opendialog.ShowDialog()
         ' FileName is empty when the dialog is cancelled.
         getFilePath = opendialog.FileName
+        opendialog.Dispose()
     End Function
     Public Sub CreateSettingsFile()
         ' Each call appends one more quoted line; ReadSettingsFile keeps the last value it reads,

@@ -88,6 +88,15 @@ Public Class AmplReaderTests
         Assert.Equal(New Object() {0, "link", 2, 0, 2, 0, "0 1 0", 9, 5, 4.0, 4.0}, Constraint(3))
     End Sub
 
+    <Fact>
+    Public Sub FunctionsWithoutVariables_DoNotEmptyTheLaterOnes()
+        File.WriteAllText("c.mod", "var x; var y;" & vbLf & "minimize none: 5;" & vbLf & "minimize o: x + 2*y;" & vbLf &
+                          "s.t. fixed: 1 <= 2;" & vbLf & "s.t. k: x - y <= 4;" & vbLf)
+        Assert.Equal(Of Integer)(errValue.e_Success, Load(Path.Combine(Folder, "c.mod")))
+        Assert.Equal(New Object() {0, "o", 2, 0, 2, 0, "0 1 0", 9, 21, 0.0}, Objective(1))
+        Assert.Equal(New Object() {0, "k", 2, 0, 2, 0, "0 1 0", 9, 2, Double.NegativeInfinity, 4.0}, Constraint(1))
+    End Sub
+
     Private Function Variable(ByVal i As Integer) As Object()
         Dim name As String, type, num As Integer, lower, upper As Double, cons() As Integer
         Dim codes As Integer = Reader.GetVarbName(i, name) + Reader.GetVarbType(i, type) + Reader.GetVarbLBound(i, lower) +
