@@ -126,8 +126,7 @@ Friend Class modAmpMain
         For j = 0 To stats.n_obj - 1
             Obj(j).name = LineInput(rownum)
         Next j
-        Dim rowfiles(0) As Integer : rowfiles(0) = rownum
-        FileClose(rowfiles)
+        FileClose(rownum)
         ReadFuncName = 1
     End Function
     Private Function ReadVarName() As Integer
@@ -142,8 +141,7 @@ Friend Class modAmpMain
         For j = 0 To stats.n_var - 1
             Varb(j).name = LineInput(colnum)
         Next j
-        Dim colfiles(0) As Integer : colfiles(0) = colnum
-        FileClose(colfiles)
+        FileClose(colnum)
         ReadVarName = 1
     End Function
     Private Sub CreateGenmodel()
@@ -162,8 +160,7 @@ Friend Class modAmpMain
         Cmd = "write 'b" & stubPath & "';"
         PrintLine(genum, Cmd)
         PrintLine(genum, "quit")
-        Dim genfiles(0) As Integer : genfiles(0) = genum
-        FileClose(genfiles)
+        FileClose(genum)
     End Sub
     Public Function OpenModel() As Integer
         Dim Cmd As String, pid As Integer
@@ -189,18 +186,17 @@ Friend Class modAmpMain
     End Function
     Public Sub CreateTightMod()
         Dim Cmd As String
-        Dim tigmod As Long
+        Dim tigmod As Integer
         tigmod = FreeFile()
-        FileOpen(CInt(tigmod), MyPath & "\tightmod", OpenMode.Append)
+        FileOpen(tigmod, MyPath & "\tightmod", OpenMode.Append)
         ' Apart from this line, the commands are the same as those in CreateGenmodel.
-        PrintLine(CInt(tigmod), "option var_bounds 2;")
-        PrintLine(CInt(tigmod), "option auxfiles cr;")
-        PrintLine(CInt(tigmod), "option nl_permute 7;")
+        PrintLine(tigmod, "option var_bounds 2;")
+        PrintLine(tigmod, "option auxfiles cr;")
+        PrintLine(tigmod, "option nl_permute 7;")
         Cmd = "write 'b" & stubPath & "';"
-        PrintLine(CInt(tigmod), Cmd)
-        PrintLine(CInt(tigmod), "quit")
-        Dim tmfile(0) As Integer : tmfile(0) = CInt(tigmod)
-        FileClose(tmfile)
+        PrintLine(tigmod, Cmd)
+        PrintLine(tigmod, "quit")
+        FileClose(tigmod)
     End Sub
     Public Function myGetCgrad(ByVal fnum As Integer, ByRef grad() As Integer) As Integer
         Dim lengrad As Integer
@@ -704,8 +700,7 @@ Friend Class modAmpMain
         If (Dir(stpath) <> "") Then SetAttr(stpath, 0)                    'change to normal file attribute
         FileOpen(stfile, stpath, OpenMode.Append)
         WriteLine(stfile, AMPLPath)
-        Dim tmfile(0) As Integer : tmfile(0) = stfile
-        FileClose(tmfile)
+        FileClose(stfile)
         SetAttr(stpath, FileAttribute.Hidden)       'change to hidden file attribute
     End Sub
     Public Sub ReadSettingsFile()
@@ -716,7 +711,6 @@ Friend Class modAmpMain
         While Not EOF(stfile)
             Input(stfile, AMPLPath)
         End While
-        Dim tmfile(0) As Integer : tmfile(0) = stfile
-        FileClose(tmfile)
+        FileClose(stfile)
     End Sub
 End Class

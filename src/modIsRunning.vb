@@ -16,7 +16,7 @@ Friend Module modIsRunning
         Dim hProcess As Integer, lpExitCode As Integer
 
         hProcess = OpenProcess(PROCESS_QUERY_INFORMATION, 0, idProg)
-        If CBool(hProcess) Then
+        If hProcess <> 0 Then
             GetExitCodeProcess(hProcess, lpExitCode)
         End If
         ' 259 is STILL_ACTIVE, the code GetExitCodeProcess gives while the process runs;
