@@ -261,9 +261,8 @@ Public Class AmplReader
     'Find the gradient for the objective function
     Public Function GetObjGrad(ByVal objNum As Integer, ByVal tstPoint() As Double, ByRef grad() As Double) As Integer
         Dim errnonzero As Integer
-        ' The literal 0 selects the objective, matching c_Obj; GetConGrad passes 1, matching
-        ' c_Const. tstPoint is ByVal, but only the array reference is copied.
-        errnonzero = amplMdl.GradValue(grad, 0, objNum, tstPoint)
+        ' tstPoint is ByVal, but only the array reference is copied.
+        errnonzero = amplMdl.GradValue(grad, constValue.c_Obj, objNum, tstPoint)
         ' GradValue signals success with -1, not with e_Success; any other value becomes
         ' e_Internal.
         If errnonzero = -1 Then
@@ -277,13 +276,12 @@ Public Class AmplReader
 
     Public Function GetObjValue(ByVal objNum As Integer, ByVal tstPoint() As Double, ByRef val As Double) As Integer
         ' FuncValue's return value is passed straight back without mapping to errValue.
-        GetObjValue = amplMdl.FuncValue(0, objNum, tstPoint, val)
+        GetObjValue = amplMdl.FuncValue(constValue.c_Obj, objNum, tstPoint, val)
     End Function
 
     Public Function GetConGrad(ByVal conNum As Integer, ByVal tstPoint() As Double, ByRef grad() As Double) As Integer
         Dim errnonzero As Integer
-        ' 1 selects a constraint, as in GetConValue.
-        errnonzero = amplMdl.GradValue(grad, 1, conNum, tstPoint)
+        errnonzero = amplMdl.GradValue(grad, constValue.c_Const, conNum, tstPoint)
         If errnonzero = -1 Then
             GetConGrad = errValue.e_Success
         Else
@@ -293,7 +291,7 @@ Public Class AmplReader
     End Function
 
     Public Function GetConValue(ByVal conNum As Integer, ByVal tstPoint() As Double, ByRef val As Double) As Integer
-        GetConValue = amplMdl.FuncValue(1, conNum, tstPoint, val)
+        GetConValue = amplMdl.FuncValue(constValue.c_Const, conNum, tstPoint, val)
     End Function
 
     ''' <summary>

@@ -274,17 +274,17 @@ Friend Class modAmpMain
         Dim vt As VarTypeStruct
         SetVarTypeRange(vt)
         For i = 0 To stats.n_var - 1
-            ' Real ranges are tested first, so a real variable bounded [0,1] stays 6. The integer
-            ' ranges are never tested: any index outside the real and binary ranges falls through
-            ' to 7, unless its bounds are exactly [0,1], which makes it 8.
+            ' Real ranges are tested first, so a real variable bounded [0,1] stays c_Real. The
+            ' integer ranges are never tested: any index outside the real and binary ranges falls
+            ' through to c_Int, unless its bounds are exactly [0,1], which makes it c_Bin.
             If (vt.Realnlb.lwr < i And i <= vt.Realnlb.upr) Or (vt.Realnlo.lwr < i And i <= vt.Realnlo.upr) Or (vt.Realnlc.lwr < i And i <= vt.Realnlc.upr) Or (vt.Realol.lwr < i And i <= vt.Realol.upr) Then
-                Varb(i).Type = 6
+                Varb(i).Type = AmplReader.constValue.c_Real
             ElseIf (vt.myBinary.lwr < i And i <= vt.myBinary.upr) Then
-                Varb(i).Type = 8
+                Varb(i).Type = AmplReader.constValue.c_Bin
             ElseIf (Varb(i).Bound.lwr = 0 And Varb(i).Bound.upr = 1) Then
-                Varb(i).Type = 8
+                Varb(i).Type = AmplReader.constValue.c_Bin
             Else
-                Varb(i).Type = 7
+                Varb(i).Type = AmplReader.constValue.c_Int
             End If
         Next i
     End Sub
@@ -315,20 +315,20 @@ Friend Class modAmpMain
         With AlgShapeRange
             For i = 0 To stats.n_con - 1
                 ' Only the first nlc constraints and the first nlo objectives reach QuadCheck;
-                ' QuadCheck decides between 12 and 11, and every other function gets 9.
+                ' QuadCheck decides between c_Quad and c_Gennl, and every other function gets c_Lin.
                 If (.cnlgen.lwr < i And i <= .cnlgen.upr) Or (.cnlnet.lwr < i And i <= .cnlnet.upr) Then
-                    Con(i).AlgShape = 10
-                    If (QuadCheck(1, i, asl) > 0) Then Con(i).AlgShape = 12 Else Con(i).AlgShape = 11
+                    Con(i).AlgShape = AmplReader.constValue.c_QGennl
+                    If (QuadCheck(AmplReader.constValue.c_Const, i, asl) > 0) Then Con(i).AlgShape = AmplReader.constValue.c_Quad Else Con(i).AlgShape = AmplReader.constValue.c_Gennl
                 Else
-                    Con(i).AlgShape = 9
+                    Con(i).AlgShape = AmplReader.constValue.c_Lin
                 End If
             Next i
             For i = 0 To stats.n_obj - 1
                 If (.onl.lwr < i And i <= .onl.upr) Then
-                    Obj(i).AlgShape = 10
-                    If (QuadCheck(0, i, asl) > 0) Then Obj(i).AlgShape = 12 Else Obj(i).AlgShape = 11
+                    Obj(i).AlgShape = AmplReader.constValue.c_QGennl
+                    If (QuadCheck(AmplReader.constValue.c_Obj, i, asl) > 0) Then Obj(i).AlgShape = AmplReader.constValue.c_Quad Else Obj(i).AlgShape = AmplReader.constValue.c_Gennl
                 Else
-                    Obj(i).AlgShape = 9
+                    Obj(i).AlgShape = AmplReader.constValue.c_Lin
                 End If
             Next i
         End With
@@ -384,10 +384,10 @@ Friend Class modAmpMain
 
         stat = GetVarBounds(lwr, upr, asl)
         For i = 0 To stats.n_var - 1
-            ' Infinite or very large bounds are clamped to plus or minus 10^10, so callers never
+            ' Infinite or very large bounds are clamped to plus or minus c_Plinfy, so callers never
             ' see values beyond that magnitude.
-            If (upr(i) >= 10 ^ 10) Then Varb(i).Bound.upr = 10 ^ 10 Else Varb(i).Bound.upr = upr(i)
-            If (lwr(i) <= -10 ^ 10) Then Varb(i).Bound.lwr = -10 ^ 10 Else Varb(i).Bound.lwr = lwr(i)
+            If (upr(i) >= AmplReader.c_Plinfy) Then Varb(i).Bound.upr = AmplReader.c_Plinfy Else Varb(i).Bound.upr = upr(i)
+            If (lwr(i) <= -AmplReader.c_Plinfy) Then Varb(i).Bound.lwr = -AmplReader.c_Plinfy Else Varb(i).Bound.lwr = lwr(i)
         Next i
         Erase upr
         Erase lwr
@@ -437,11 +437,11 @@ Friend Class modAmpMain
                 ReDim Preserve Varb(vnum).conNum(Varb(vnum).NumConstraints - 1)
                 Varb(vnum).conNum(Varb(vnum).NumConstraints - 1) = i
                 Select Case Varb(vnum).Type
-                    Case 8
+                    Case AmplReader.constValue.c_Bin
                         Con(i).NumBinVars = Con(i).NumBinVars + 1
-                    Case 7
+                    Case AmplReader.constValue.c_Int
                         Con(i).NumIntVars = Con(i).NumIntVars + 1
-                    Case 6
+                    Case AmplReader.constValue.c_Real
                         Con(i).NumRealVars = Con(i).NumRealVars + 1
                     Case Else
                         'nothing
@@ -459,11 +459,11 @@ Friend Class modAmpMain
                 vnum = vn1(j)
                 Obj(i).varNum(j) = vnum
                 Select Case Varb(vnum).Type
-                    Case 8
+                    Case AmplReader.constValue.c_Bin
                         Obj(i).NumBinVars = Obj(i).NumBinVars + 1
-                    Case 7
+                    Case AmplReader.constValue.c_Int
                         Obj(i).NumIntVars = Obj(i).NumIntVars + 1
-                    Case 6
+                    Case AmplReader.constValue.c_Real
                         Obj(i).NumRealVars = Obj(i).NumRealVars + 1
                     Case Else
                         'nothing
@@ -507,7 +507,7 @@ Friend Class modAmpMain
     Public Function FuncValue(ByVal RelType As Short, ByVal RelNum As Integer, ByRef TestPoint() As Double, ByRef ans As Double) As Integer
         Dim val As Integer
         val = FuncVal(ans, RelType, RelNum, TestPoint, asl)
-        If val >= 0 Then ans = 0 : FuncValue = 5
+        If val >= 0 Then ans = 0 : FuncValue = AmplReader.errValue.e_Internal
     End Function
     Public Function GradValue(ByRef ans() As Double, ByVal RelType As Short, ByVal RelNum As Integer, ByRef TestPoint() As Double) As Short
         ' ans gets n_var+1 slots, one more than the number of variables.
@@ -519,30 +519,29 @@ Friend Class modAmpMain
         ObjName = 0
     End Function
     Public Function ObjNumVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        ' Return codes for the accessors: 0 means success and 2 means the objective index is out
-        ' of range. Constraint accessors use 3 and variable accessors use 4.
-        If objNum >= stats.n_obj Or objNum < 0 Then num = 0 : ObjNumVarbs = 2 : Exit Function
+        ' The accessors return 0 on success.
+        If objNum >= stats.n_obj Or objNum < 0 Then num = 0 : ObjNumVarbs = AmplReader.errValue.e_InvalidObjNum : Exit Function
         num = Obj(objNum).NumVars
         ObjNumVarbs = 0
     End Function
     Public Function ObjNumBinVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumBinVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumBinVarbs = AmplReader.errValue.e_InvalidObjNum : Exit Function
         num = Obj(objNum).NumBinVars
         ObjNumBinVarbs = 0
     End Function
     Public Function ObjNumRealVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumRealVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumRealVarbs = AmplReader.errValue.e_InvalidObjNum : Exit Function
         num = Obj(objNum).NumRealVars
         ObjNumRealVarbs = 0
     End Function
     Public Function ObjNumIntVarbs(ByVal objNum As Integer, ByRef num As Integer) As Integer
-        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumIntVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjNumIntVarbs = AmplReader.errValue.e_InvalidObjNum : Exit Function
         num = Obj(objNum).NumIntVars
         ObjNumIntVarbs = 0
     End Function
     Public Function ObjVarbs(ByRef Varb() As Integer, ByVal objNum As Integer) As Integer
         Dim i As Integer
-        If objNum >= stats.n_obj Or objNum < 0 Then ObjVarbs = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjVarbs = AmplReader.errValue.e_InvalidObjNum : Exit Function
         ' The array gets NumVars+1 slots, and the last slot is left at 0. The same holds in
         ' ConVarbs and VarbConst.
         ReDim Varb(Obj(objNum).NumVars)
@@ -554,54 +553,52 @@ Friend Class modAmpMain
     Public Function ObjShape(ByVal objNum As Integer, ByRef shape As AmplReader.constValue) As Integer
         If objNum >= stats.n_obj Or objNum < 0 Then 'out of range
             ' When the index is out of range, shape, type and constraint-bound outputs are set to
-            ' 50 rather than left unchanged.
-            shape = CType(50, AmplReader.constValue)
-            ObjShape = 2
+            ' c_NA rather than left unchanged.
+            shape = AmplReader.constValue.c_NA
+            ObjShape = AmplReader.errValue.e_InvalidObjNum
             Exit Function
         End If
-        ' The stored integer is cast to the enum unchanged, so the codes 9-12 and 50 have to line
-        ' up with AmplReader.constValue.
         shape = CType(Obj(objNum).AlgShape, AmplReader.constValue)
         ObjShape = 0
     End Function
     Public Function ObjSense(ByVal objNum As Integer, ByRef sense As Integer) As Integer
-        If objNum >= stats.n_obj Or objNum < 0 Then ObjSense = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then ObjSense = AmplReader.errValue.e_InvalidObjNum : Exit Function
         sense = Obj(objNum).BoundType
         ObjSense = 0
     End Function
     Public Function ObjConst(ByVal objNum As Integer, ByRef x As Double) As Integer 'return constant for obj.
-        If objNum >= stats.n_obj Or objNum < 0 Then x = 0 : ObjConst = 2 : Exit Function
+        If objNum >= stats.n_obj Or objNum < 0 Then x = 0 : ObjConst = AmplReader.errValue.e_InvalidObjNum : Exit Function
         x = GetObjConstVal(objNum)
         ObjConst = 0
     End Function
     Public Function ConName(ByVal conNum As Integer, ByRef name As String) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then name = "" : ConName = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then name = "" : ConName = AmplReader.errValue.e_InvalidConNum : Exit Function
         name = Con(conNum).name
         ConName = 0
     End Function
     Public Function ConNumVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumVarbs = AmplReader.errValue.e_InvalidConNum : Exit Function
         num = Con(conNum).NumVars
         ConNumVarbs = 0
     End Function
     Public Function ConNumBinVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumBinVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumBinVarbs = AmplReader.errValue.e_InvalidConNum : Exit Function
         num = Con(conNum).NumBinVars
         ConNumBinVarbs = 0
     End Function
     Public Function ConNumRealVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumRealVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumRealVarbs = AmplReader.errValue.e_InvalidConNum : Exit Function
         num = Con(conNum).NumRealVars
         ConNumRealVarbs = 0
     End Function
     Public Function ConNumIntVarbs(ByVal conNum As Integer, ByRef num As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumIntVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then num = 0 : ConNumIntVarbs = AmplReader.errValue.e_InvalidConNum : Exit Function
         num = Con(conNum).NumIntVars
         ConNumIntVarbs = 0
     End Function
     Public Function ConVarbs(ByRef Varb() As Integer, ByVal conNum As Integer) As Integer
         Dim i As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then ConVarbs = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then ConVarbs = AmplReader.errValue.e_InvalidConNum : Exit Function
         ReDim Varb(Con(conNum).NumVars)
         For i = 0 To Con(conNum).NumVars - 1
             Varb(i) = Con(conNum).varNum(i)
@@ -609,53 +606,53 @@ Friend Class modAmpMain
         ConVarbs = 0
     End Function
     Public Function ConShape(ByVal conNum As Integer, ByRef shape As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then shape = 50 : ConShape = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then shape = AmplReader.constValue.c_NA : ConShape = AmplReader.errValue.e_InvalidConNum : Exit Function
         shape = Con(conNum).AlgShape
         ConShape = 0
     End Function
     Public Function ConType(ByVal conNum As Integer, ByRef type As Integer) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then type = 50 : ConType = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then type = AmplReader.constValue.c_NA : ConType = AmplReader.errValue.e_InvalidConNum : Exit Function
         type = Con(conNum).BoundType
         ConType = 0
     End Function
     Public Function ConLBound(ByVal conNum As Integer, ByRef bound As Double) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then bound = 50 : ConLBound = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then bound = AmplReader.constValue.c_NA : ConLBound = AmplReader.errValue.e_InvalidConNum : Exit Function
         bound = Con(conNum).L_Bound
         ConLBound = 0
     End Function
     Public Function ConUBound(ByVal conNum As Integer, ByRef bound As Double) As Integer
-        If conNum >= stats.n_con Or conNum < 0 Then bound = 50 : ConUBound = 3 : Exit Function
+        If conNum >= stats.n_con Or conNum < 0 Then bound = AmplReader.constValue.c_NA : ConUBound = AmplReader.errValue.e_InvalidConNum : Exit Function
         bound = Con(conNum).U_Bound
         ConUBound = 0
     End Function
     Public Function VarbName(ByVal varNum As Integer, ByRef name As String) As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then name = "" : VarbName = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then name = "" : VarbName = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         name = Varb(varNum).name
         VarbName = 0
     End Function
     Public Function VarbType(ByVal varNum As Integer, ByRef type As Integer) As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then type = 50 : VarbType = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then type = AmplReader.constValue.c_NA : VarbType = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         type = Varb(varNum).Type
         VarbType = 0
     End Function
     Public Function VarbLBound(ByVal varNum As Integer, ByRef bound As Double) As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbLBound = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbLBound = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         bound = Varb(varNum).Bound.lwr
         VarbLBound = 0
     End Function
     Public Function VarbUBound(ByVal varNum As Integer, ByRef bound As Double) As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbUBound = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then bound = 0 : VarbUBound = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         bound = Varb(varNum).Bound.upr
         VarbUBound = 0
     End Function
     Public Function VarbNumOfConst(ByVal varNum As Integer, ByRef num As Integer) As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then num = 0 : VarbNumOfConst = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then num = 0 : VarbNumOfConst = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         num = Varb(varNum).NumConstraints
         VarbNumOfConst = 0
     End Function
     Public Function VarbConst(ByRef Cons() As Integer, ByVal varNum As Integer) As Integer
         Dim i As Integer
-        If varNum >= stats.n_var Or varNum < 0 Then VarbConst = 4 : Exit Function
+        If varNum >= stats.n_var Or varNum < 0 Then VarbConst = AmplReader.errValue.e_InvalidVarbNum : Exit Function
         ReDim Cons(Varb(varNum).NumConstraints)
         For i = 0 To Varb(varNum).NumConstraints - 1
             Cons(i) = Varb(varNum).conNum(i)
